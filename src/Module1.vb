@@ -10,7 +10,6 @@ Module Module1
         Else
             Dim sysversion As Integer
             Dim previousAssociation As String
-            Dim tmp As String
 
             ' Joins major and minor version digits, e.g. 6.1 gives "6" & "1" = 61 and 5.0 gives
             ' 50.
@@ -31,8 +30,7 @@ Module Module1
                     ' Saves the current per-user handler before it is overwritten, so uninstall
                     ' can restore it.
                     If My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Software\Classes\.gif", "", Nothing) <> Nothing Then
-                        tmp = CStr(My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Software\Classes\.gif", "", Nothing))
-                        My.Computer.Registry.CurrentUser.CreateSubKey("Software\Classes\.gif", RegistryKeyPermissionCheck.ReadWriteSubTree).SetValue("PreviousAssociation", tmp)
+                        My.Computer.Registry.CurrentUser.CreateSubKey("Software\Classes\.gif", RegistryKeyPermissionCheck.ReadWriteSubTree).SetValue("PreviousAssociation", CStr(My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Software\Classes\.gif", "", Nothing)))
                     End If
 
                     ' Must run after the save above, or the previous handler would be lost.
